@@ -359,7 +359,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
             ' auswerten
             sTeile = Split(qCommand, "]~[")
 
-            If sTeile.Length >= 4 Then ' only if i get 4 or more this will be valid
+            If sTeile.Length >= 6 Then ' only if i get 6 or more (up to the kind in sTeile(5)) this will be valid
                Select Case sTeile(5)
                   Case "A"
                      Call Log_Bestellungen(sTeile)
