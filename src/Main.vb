@@ -67,8 +67,8 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
          qCommands.Clear()
          qSQL.Clear()
 
-         If IO.File.Exists(DataPath & "PVGKFLog.ldb") Then
-            Call Protokoll(Now & " :  " & DataPath & "PVGKFLog.ldb existiert immer n o c h, auch  n a c h  dem  Trennen der Verbindung in .Stopp")
+         If IO.File.Exists(DataPath & "\PVGKFLog.ldb") Then
+            Call Protokoll(Now & " :  " & DataPath & "\PVGKFLog.ldb existiert immer n o c h, auch  n a c h  dem  Trennen der Verbindung in .Stopp")
          End If
 
       Catch ex As Exception

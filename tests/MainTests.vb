@@ -123,12 +123,14 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub Stopp_VerwirftUngeschriebeneTexte()
+    Public Sub Stopp_VerwirftUngeschriebeneTexte_UndMeldetSperrdatei()
         Dim oLog As New SyvaVik.Main
         oLog.Start(szOrdner, szOrdner)
         oLog.SaveText(K70)
+        File.WriteAllText(Path.Combine(szOrdner, "PVGKFLog.ldb"), "")
         oLog.Stopp()
         Assert.Empty(oLog.qCommands)
+        Assert.Contains("PVGKFLog.ldb existiert immer", LogText())
         Pumpen(Function() False, 2)
         Assert.Empty(Zeilen("SELECT * FROM Einstellungen"))
     End Sub
