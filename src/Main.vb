@@ -20,8 +20,8 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
    Private StartTimer As Timer
 #End Region
 #Region "Public Vars"
-   Public qCommands As New Queue(Of String)
-   Public qSQL As New Queue(Of String)   ' hier landen die 3+ SQL-Cmds pro ausgewertetem Cmd
+   Public qCommands As Queue = Queue.Synchronized(New Queue)   ' Gastrokasse, BackgroundWorker und Stopp greifen aus verschiedenen Threads zu
+   Public qSQL As Queue = Queue.Synchronized(New Queue)   ' hier landen die 3+ SQL-Cmds pro ausgewertetem Cmd
    Public bwSaveLogs As BackgroundWorker = Nothing
 #End Region
 
@@ -359,7 +359,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
             ' auswerten
             sTeile = Split(qCommand, "]~[")
 
-            If sTeile.Length >= 6 Then ' only if i get 6 or more (up to the kind in sTeile(5)) this will be valid
+            If sTeile.Length >= 8 Then ' only if i get 8 or more (up to the values in sTeile(7)) this will be valid
                Select Case sTeile(5)
                   Case "A"
                      Call Log_Bestellungen(sTeile)
@@ -409,8 +409,8 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
                   dbCmd = Nothing
                   dbTx.Commit()
                Catch ex As Exception
-                  Call Protokoll(Now & " .ExecSQLNonQuery( : " & dbCmd.CommandText & vbCrLf & " => " & ex.Message)
-                  RaiseEvent DBLogError(Now & " .ExecSQLNonQuery: " & dbCmd.CommandText & vbCrLf & " => " & ex.Message, 0)
+                  Call Protokoll(Now & " .ExecSQLNonQuery( : " & dbCmd?.CommandText & vbCrLf & " => " & ex.Message)
+                  RaiseEvent DBLogError(Now & " .ExecSQLNonQuery: " & dbCmd?.CommandText & vbCrLf & " => " & ex.Message, 0)
                   Try
                   Catch
                   End Try

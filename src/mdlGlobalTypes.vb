@@ -148,7 +148,7 @@ Module mdlGlobalTypes
                         MsgBox("Die Verwendung der Schluesselworte " & _
                         aBadWords(ii) & _
                         " ist nicht erlaubt. Bitte korrgieren Sie Ihre Eingabe.", , "Fehler aufgetreten..")
-                        DBText = Replace(obj.ToString, "'", "''")
+                        DBText = Nothing
                         Exit Function
                     End If
                 Next

@@ -104,9 +104,8 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub Fehlerpfade_KurzerText_UnbekannteArt_UnbekannteDetailKZ()
-        Kasse("a]~[b]~[c",
-              K70,
+    Public Sub Fehlerpfade_UnbekannteArt_UnbekannteDetailKZ()
+        Kasse(K70,
               "Kasse1]~[7]~[Anna]~[7]~[70]~[X]~[0]~[x}°{G}°{N}°{W",
               "Kasse1]~[7]~[Anna]~[7]~[99]~[K]~[0]~[x}°{G}°{N}°{W",
               K70)
@@ -117,8 +116,9 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub TextMitVierFeldern_HaeltDieQueueNichtAuf()
-        Kasse("a]~[b]~[c]~[d", K70)
+    Public Sub ZuKurzeTexte_WerdenUebersprungen_UndHaltenDieQueueNichtAuf()
+        Kasse("a]~[b]~[c]~[d", "Kasse1]~[7]~[Anna]~[7]~[70]~[K]~[0", K70)
+        Assert.Empty(aFehler)
         Assert.Single(Zeilen("SELECT * FROM Einstellungen"))
     End Sub
 
