@@ -35,8 +35,8 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
          Call DBInit()
 
          ' --- Datenbank Updaten ---
-         Dim cDBUdpates As New clsDBUpdates
-         cDBUdpates.CheckDB("1.1.012")
+         Dim cDBUpdates As New clsDBUpdates
+         cDBUpdates.CheckDB("1.1.012")
 
          Call InitBWSaveLog()
          StartTimer = New Timer
