@@ -111,7 +111,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
       Dim sql25 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion,  Maschine, PersonalID, PersonalName, KundenNummer, StationID, StationName, Tisch, Bu_OrderID, Beilage"
       Try
          Dim sPlu As String()
-         sPlu = Split(strTextTeile(7), "}°{")
+         sPlu = Split(strTextTeile(7), fTZD)
          Application.DoEvents()
 
          Select Case strTextTeile(4)
@@ -188,7 +188,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
       Dim skip As String = ", Bu_PDAID, Bu_PDAServer"
       Try
          Dim sPlu As String()
-         sPlu = Split(strTextTeile(7), "}°{")
+         sPlu = Split(strTextTeile(7), fTZD)
          Application.DoEvents()
 
          Select Case strTextTeile(4)
@@ -258,7 +258,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
 
       Try
          Dim sPlu As String()
-         sPlu = Split(strTextTeile(7), "}°{")
+         sPlu = Split(strTextTeile(7), fTZD)
 
          Select Case strTextTeile(4)
             Case "81"
@@ -315,7 +315,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
 
       Try
          Dim sConfig As String()
-         sConfig = Split(strTextTeile(7), "}°{")
+         sConfig = Split(strTextTeile(7), fTZD)
 
          Select Case strTextTeile(4)
             Case "70", "10", "11", "12", "13", "14", "19" ' Testdruck der Quittung an Kassen identifizieren, indem man das Kassensymbol sieht oder einen anderen Rechnungsdruck
@@ -357,7 +357,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
 
             Dim sTeile As String()
             ' auswerten
-            sTeile = Split(qCommand, "]~[")
+            sTeile = Split(qCommand, fTZ)
 
             If sTeile.Length >= 8 Then ' only if i get 8 or more (up to the values in sTeile(7)) this will be valid
                Select Case sTeile(5)
