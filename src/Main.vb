@@ -92,7 +92,6 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
    End Sub
 
    Private Function Log_Bestellungen(ByVal strTextTeile As String())
-      Dim lTick As Long = Environment.TickCount
       Dim nLoop As Short = 0
       Dim strSQLFelder As String = ""
       Dim strSQLWerte As String = ""
@@ -172,7 +171,6 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
 
    End Function
    Private Function Log_Rechnungen(ByVal strTextTeile As String())
-      Dim StartMethode As Long = Environment.TickCount
       Dim nLoop As Short = 0
       Dim strSQLFelder As String = ""
       Dim strSQLWerte As String = ""
@@ -348,10 +346,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
    End Sub
    Private Sub bwSaveLogs_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
       Dim qCommand As String = ""
-      Dim nCntr As Long = 0
-      Dim strDBLog As String = ""
       Try
-         nCntr = qCommands.Count
          While qCommands.Count <> 0
             qCommand = qCommands.Peek
 
