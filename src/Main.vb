@@ -406,9 +406,6 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
                Catch ex As Exception
                   Call Protokoll(Now & " .ExecSQLNonQuery( : " & dbCmd?.CommandText & vbCrLf & " => " & ex.Message)
                   RaiseEvent DBLogError(Now & " .ExecSQLNonQuery: " & dbCmd?.CommandText & vbCrLf & " => " & ex.Message, 0)
-                  Try
-                  Catch
-                  End Try
                End Try
             End Using
          End If
