@@ -99,7 +99,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
       Dim sql10 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion,  Maschine, PersonalID, PersonalName, Bu_OrderID, Menge,KundenNummer, StationID, StationName, Tisch, PLU, Warengruppe, Gericht"
       Dim sql11 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion,  Maschine, PersonalID, PersonalName, Bu_OrderID, KundenNummer, StationID, StationName, Tisch, Gast, PLU, Gericht, VKDefault, VKPreis, GrundPreisAnpassung"
       Dim sql12 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion, Bu_OrderID, Maschine, PersonalID, PersonalName, KundenNummer, StationID, StationName, Tisch, PLU, Warengruppe, Gericht, VKDefault, VKPreis, Steuersatz, Menge, MengeOrderID, Beilage, AHVerkauf, GrundPreisAnpassung, HappyHourPreis"
-      Dim skip As String = ", Bu_PDAID, Bu_PDAServer"
+      Dim sqlPDA As String = ", Bu_PDAID, Bu_PDAServer"
 
       Dim sql20 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion,  Maschine, PersonalID, PersonalName, KundenNummer, StationID, StationName, Tisch, Gast, Bu_OrderID, PLU, VKDefault, VKPreis, HappyHourPreis, AHVerkauf, GrundPreisAnpassung"
       Dim sql21 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion,  Maschine, PersonalID, PersonalName, Bu_OrderID, Menge,KundenNummer, StationID, StationName, Tisch, PLU, Warengruppe, Gericht, VKDefault, VKPreis, Steuersatz, St_ID"
@@ -128,7 +128,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
                   strSQLWerte &= ", " & sPlu(21)
                End If
                If ((sPlu.Length = 24) Or (sPlu.Length = 23)) Then
-                  sql12 &= skip
+                  sql12 &= sqlPDA
                   If sPlu.Length = 23 Then
                      strSQLWerte &= ", " & sPlu(21) & ", '" & DBText(sPlu(22)) & "'"
                      Call Protokoll("Anzahl Teile = 23 => " & strSQLWerte)
@@ -183,7 +183,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
       Dim sql50 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion, Maschine, PersonalID, PersonalName, Re_RechnungID, Re_New_Or_OldRID"
       Dim sql51 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion, Maschine, PersonalID, PersonalName, Re_RechnungID, Re_AnzahlGaeste"
       Dim sql52 As String = "INSERT INTO Bewegungsdaten (IsSchulung, GruppenKZ, DetailKZ, Aktion, Maschine, PersonalID, PersonalName, StationName, Tisch, Re_RechnungID, Re_TipBetrag"
-      Dim skip As String = ", Bu_PDAID, Bu_PDAServer"
+      Dim sqlPDA As String = ", Bu_PDAID, Bu_PDAServer"
       Try
          Dim sPlu As String()
          sPlu = Split(strTextTeile(7), fTZD)
@@ -201,7 +201,7 @@ Public Class Main   ' Gastrokasse Logging mit OLEDB
                   strSQLWerte &= ", " & sPlu(15)
                End If
                If ((sPlu.Length = 17) Or (sPlu.Length = 18)) Then
-                  sql11 &= skip
+                  sql11 &= sqlPDA
                   If sPlu.Length = 17 Then
                      strSQLWerte &= ", " & sPlu(15) & ", '" & DBText(sPlu(16)) & "'"
                   Else
