@@ -165,15 +165,12 @@ Module mdlGlobalTypes
     Public Function DBDatum(ByVal mD As Object, Optional ByVal WithTime As Boolean = True) As String
 
         Dim tD As Date
-        Dim sDatum As String = "'"
-        Dim sTime As String = ""
 
         Try
             ' Returns the text Null so it can be placed straight into an SQL command.
             If IsDBNull(mD) = True Then Return "Null"
             If IsDate(mD) Then
                 tD = CType(mD, Date)
-                sTime = " " & tD.Hour & ":" & tD.Minute & ":" & tD.Second
 
                 ' Years before 1901 move forward to 1901 with month and day unchanged.
                 If tD.Year < 1901 Then
